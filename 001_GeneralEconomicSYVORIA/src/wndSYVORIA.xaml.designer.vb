@@ -64,7 +64,7 @@ Partial Public Class wndSYVORIA
             Return
         End If
         _contentLoaded = true
-        Dim resourceLocater As System.Uri = New System.Uri("/General Economic SYVORIA;component/wndlbic.xaml", System.UriKind.Relative)
+        Dim resourceLocater As System.Uri = New System.Uri("/General Economic SYVORIA;component/wndsyvoria.xaml", System.UriKind.Relative)
         
         #ExternalSource("..\..\wndSYVORIA.xaml",10)
         System.Windows.Application.LoadComponent(Me, resourceLocater)
