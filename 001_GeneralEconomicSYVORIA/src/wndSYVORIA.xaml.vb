@@ -129,8 +129,8 @@ Public Class wndSYVORIA
 
                 ' The +1 keeps the divisor non-zero when both display limits are equal. Values
                 ' outside the limits give gray outside 0..1 and are clamped by setPixelColor.
-                Dim colorRange As Double = maxScanValToShow - minScanValToShow + 1
-                Dim gray As Single = (scanValue - minScanValToShow) / (colorRange)
+                Dim colorRange As Double = CInt(maxScanValToShow) - minScanValToShow + 1
+                Dim gray As Single = (CInt(scanValue) - minScanValToShow) / (colorRange)
                 Dim colorIndex As Integer = 255 * gray
                 If mnuEQEimage.IsChecked Then
                     colorIndex = 255 * EQEfrom(scanValue) * gray
@@ -184,7 +184,7 @@ Public Class wndSYVORIA
                 ' flipped so higher values plot higher.
                 Dim index As Integer = x * (numPoints - 1) / (cnvsMaxTrace.ActualWidth)
                 Dim y As Short = rawScanData(maxTraceIndex).ElementAt(index)
-                Dim ypos As Integer = cnvsMaxTrace.ActualHeight * (1 - (y - minScanVal) / (maxScanVal - minScanVal))
+                Dim ypos As Integer = cnvsMaxTrace.ActualHeight * (1 - (CInt(y) - minScanVal) / (CInt(maxScanVal) - minScanVal))
                 .Points.Add(New Point(x, ypos))
             Next
         End With
@@ -193,8 +193,8 @@ Public Class wndSYVORIA
         cnvsGradient.Children.Clear()
         ' Canvas y of a value: 0 at maxScanVal, full height at minScanVal. The band above yMax is
         ' solid bright, below yMin solid dark, with the gradient in between.
-        Dim yMax As Integer = cnvsGradient.Height * (1 - (maxScanValToShow - minScanVal) / (maxScanVal - minScanVal))
-        Dim yMin As Integer = cnvsGradient.Height * (1 - (minScanValToShow - minScanVal) / (maxScanVal - minScanVal))
+        Dim yMax As Integer = cnvsGradient.Height * (1 - (CInt(maxScanValToShow) - minScanVal) / (CInt(maxScanVal) - minScanVal))
+        Dim yMin As Integer = cnvsGradient.Height * (1 - (CInt(minScanValToShow) - minScanVal) / (CInt(maxScanVal) - minScanVal))
         'Yellow/white part of the gradient
         Dim rYW As New Shapes.Rectangle
         With rYW
@@ -581,11 +581,11 @@ Public Class wndSYVORIA
                 Canvas.SetTop(maxValSldr, p.Y)
                 ' Inverse of the mapping in createGradCnvs. Example: height 200, y = 50, range
                 ' 0..1000 gives 750.
-                maxScanValToShow = (1 - p.Y / cnvsGradient.Height) * (maxScanVal - minScanVal) + minScanVal
+                maxScanValToShow = (1 - p.Y / cnvsGradient.Height) * (CInt(maxScanVal) - minScanVal) + minScanVal
             End If
         ElseIf p.Y > yMax Then
             Canvas.SetTop(minValSldr, p.Y)
-            minScanValToShow = (1 - p.Y / cnvsGradient.Height) * (maxScanVal - minScanVal) + minScanVal
+            minScanValToShow = (1 - p.Y / cnvsGradient.Height) * (CInt(maxScanVal) - minScanVal) + minScanVal
         End If
         createGradCnvs()
     End Sub
@@ -697,6 +697,7 @@ Public Class wndSYVORIA
                 val = EQEref_635(d) * maxValue / EQEref_635(0)
             End If
             Dim ct As Integer = 0
+            diodeValue(d) = 0
             Dim xTgt As Integer
             Dim yTgt As Integer
             If d = 0 Then
