@@ -426,6 +426,9 @@ Public Class wndSYVORIA
             End If
         End If
         m1 = Mouse.GetPosition(cnvsSYVORIA)
+        ' Only a drag after this press gives the selection a size.
+        w = 0
+        h = 0
         If Mouse.LeftButton = MouseButtonState.Pressed Then
             If mnuSelectionTool.IsChecked Or mnuMeasureAreaTool.IsChecked Then
                 If Not cnvsSYVORIA.Children.Contains(selRect) Then cnvsSYVORIA.Children.Add(selRect)
@@ -531,16 +534,14 @@ Public Class wndSYVORIA
     Private Sub cnvsSYVORIA_MouseUp(sender As Object, e As MouseButtonEventArgs) Handles cnvsSYVORIA.MouseUp
         If mnuSelectionTool.IsChecked Then
             If cnvsSYVORIA.Children.Contains(selRect) Then cnvsSYVORIA.Children.Remove(selRect)
-            If Not flRightButtonPressed Then
+            ' A click without a drag gives zero size and leaves the selection and view unchanged.
+            If Not flRightButtonPressed And w > 0 And h > 0 Then
                 xRwZeroSel = xRwFrom(x)
                 yRwZeroSel = yRwFrom(Math.Max(m2.Y, m1.Y))
                 ' Divided back to scale-1 units so the zoom survives later scale changes.
                 selWidth = w / scaleFactor
                 selHeight = h / scaleFactor
-                ' A click without a drag gives zero size and leaves the view unchanged.
-                If selWidth > 0 And selHeight > 0 Then
-                    createLBICimg()
-                End If
+                createLBICimg()
             End If
         ElseIf mnuMeasureDist.IsChecked Then
 
