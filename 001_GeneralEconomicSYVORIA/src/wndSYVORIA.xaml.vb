@@ -723,8 +723,9 @@ Public Class wndSYVORIA
             Next
             diodeValue(d) /= ct
             eqeRectPt(d) = New Point(xTgt + diameter / 2, yTgt + diameter / 2)
-            ' A negative mean reading rejects the whole calibration.
-            If diodeValue(d) < 0 Then flOutOfRange = True
+            ' A negative mean reading, or no pixel counted (a 0/0 mean), rejects the whole
+            ' calibration.
+            If ct = 0 Or diodeValue(d) < 0 Then flOutOfRange = True
             Canvas.SetLeft(EQEcalibRect(d), xTgt)
             Canvas.SetTop(EQEcalibRect(d), yTgt)
             cnvsSYVORIA.Children.Add(EQEcalibRect(d))
