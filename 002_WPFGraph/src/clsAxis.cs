@@ -157,7 +157,8 @@ namespace WPF_Graph
             if (x != 0)
             {
                 x = Math.Abs(x);
-                double[] prefVal = new double[] { 1, 2, 2.5, 5, 7.5 };
+                // 10 is the next decade's 1, so 9.375 is matched to 10 rather than 7.5.
+                double[] prefVal = new double[] { 1, 2, 2.5, 5, 7.5, 10 };
                 // Floor of log10 gives the decade; e.g. 0.625 gives e = -1 and x becomes 6.25,
                 // whose nearest preferred value 5 yields 0.5.
                 int e = checked((int)Math.Round(Conversion.Int(Math.Log10(Math.Abs(x)))));
