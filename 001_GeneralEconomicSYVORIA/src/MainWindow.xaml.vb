@@ -237,6 +237,11 @@ Public Class MainWindow
             MessageBox.Show("The scan rectangle must span the the X-axis")
             Exit Sub
         End If
+        ' A rectangle of zero width spans no angle, so Scan would plan no capture at all.
+        If w = 0 Then
+            MessageBox.Show("The scan rectangle must have a width")
+            Exit Sub
+        End If
 
         btnStartStopScan.IsEnabled = True
 
