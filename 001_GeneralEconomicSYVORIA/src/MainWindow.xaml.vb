@@ -219,6 +219,11 @@ Public Class MainWindow
             ' the axis check.
             btnStartStopScan.IsEnabled = False
             m1 = Mouse.GetPosition(ScanCanvas)
+            ' A press starts a new rectangle of zero size, so a click without a drag spans
+            ' nothing and MouseUp refuses it.
+            m2 = m1
+            scnRect.Width = 0
+            scnRect.Height = 0
             With rect
                 .Stroke = Brushes.Blue
                 .StrokeThickness = 1
