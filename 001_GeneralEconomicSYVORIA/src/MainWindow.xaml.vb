@@ -65,6 +65,8 @@ Public Class MainWindow
         Else
             btnStartStopScan.Content = "Start Scan"
             flScanning = False
+            ' Start waits until the running demo task has seen the stop; Scan enables it again.
+            btnStartStopScan.IsEnabled = False
         End If
 
     End Sub
@@ -413,6 +415,7 @@ Public Class MainWindow
             ' window.
             If Not flScanning Then
                 updateTimer.IsEnabled = False
+                btnStartStopScan.IsEnabled = True
                 Exit Sub
             End If
 
