@@ -180,13 +180,14 @@ Partial Public Class frmSetup
 
     End Sub
 
-    Private Sub btnAutoCalibrate_Click(sender As Object, e As RoutedEventArgs) Handles btnAutoCalibrate.Click
+    Private Async Sub btnAutoCalibrate_Click(sender As Object, e As RoutedEventArgs) Handles btnAutoCalibrate.Click
         If btnAutoCalibrate.Content = "Auto Calibrate" Then
             btnAutoCalibrate.Content = "Cancel Auto Calibrate"
 
             For i = 31 To 1 Step -1
-                ' A second click takes the Else path to the last line, and the reset caption is
-                ' seen here.
+                ' Each pass first lets the window handle input and redraw. A second click then
+                ' takes the Else path to the last line, and the reset caption is seen here.
+                Await Dispatcher.Yield(DispatcherPriority.Background)
                 If btnAutoCalibrate.Content = "Auto Calibrate" Then Exit Sub
                 sldrGain.Value = i
                 sLine = getLineScanAtZeroX()
@@ -230,6 +231,7 @@ Partial Public Class frmSetup
             'After Fine Control 
             'make up for any gain loss
             For i = 31 To 1 Step -1
+                Await Dispatcher.Yield(DispatcherPriority.Background)
                 If btnAutoCalibrate.Content = "Auto Calibrate" Then Exit Sub
                 sldrGain.Value = i
                 sLine = getLineScanAtZeroX()
