@@ -688,6 +688,9 @@ Public Class wndSYVORIA
         Dim yCenter As Integer = ymin + (ymax - ymin) / 2
         ' setup calibration rectangles
         Dim flOutOfRange As Boolean = False
+        ' The new means stay here until the user confirms them, so a refused calibration keeps
+        ' the last accepted one.
+        Dim newDiodeValue(6) As Single
         For d As Integer = 0 To 6
             Dim val As Short
             If flLaser1ON Then
@@ -698,7 +701,6 @@ Public Class wndSYVORIA
                 val = EQEref_635(d) * maxValue / EQEref_635(0)
             End If
             Dim ct As Integer = 0
-            diodeValue(d) = 0
             Dim xTgt As Integer
             Dim yTgt As Integer
             If d = 0 Then
@@ -717,15 +719,15 @@ Public Class wndSYVORIA
                     ' outside the diode image are left out of the mean.
                     If dataValFrom(New Point(x, y)) >= 0.9 * val Then
                         ct += 1
-                        diodeValue(d) += dataValFrom(New Point(x, y))
+                        newDiodeValue(d) += dataValFrom(New Point(x, y))
                     End If
                 Next
             Next
-            diodeValue(d) /= ct
+            newDiodeValue(d) /= ct
             eqeRectPt(d) = New Point(xTgt + diameter / 2, yTgt + diameter / 2)
             ' A negative mean reading, or no pixel counted (a 0/0 mean), rejects the whole
             ' calibration.
-            If ct = 0 Or diodeValue(d) < 0 Then flOutOfRange = True
+            If ct = 0 Or newDiodeValue(d) < 0 Then flOutOfRange = True
             Canvas.SetLeft(EQEcalibRect(d), xTgt)
             Canvas.SetTop(EQEcalibRect(d), yTgt)
             cnvsSYVORIA.Children.Add(EQEcalibRect(d))
@@ -740,6 +742,7 @@ Public Class wndSYVORIA
             Dim r As MessageBoxResult = MessageBox.Show("Check that the images of the reference" + vbCrLf + "diodes are correctly positioned", "EQE Calibration", MessageBoxButton.YesNo, MessageBoxImage.Question)
             ' The calibration only takes effect after the user confirms the positions.
             If r = MessageBoxResult.Yes Then
+                diodeValue = newDiodeValue
                 flEQEcalibrationIsDone = True
                 mnuImageType.Visibility = Visibility.Visible
                 mnuLBICimage.IsChecked = False
