@@ -181,10 +181,10 @@ Public Class wndSYVORIA
             .Points.Clear()
             For x As Integer = 0 To cnvsMaxTrace.ActualWidth
                 ' Resamples the trace to one point per canvas pixel column. The y position is
-                ' flipped so higher values plot higher.
+                ' flipped so higher values plot higher. A flat scan (max = min) divides by 1.
                 Dim index As Integer = x * (numPoints - 1) / (cnvsMaxTrace.ActualWidth)
                 Dim y As Short = rawScanData(maxTraceIndex).ElementAt(index)
-                Dim ypos As Integer = cnvsMaxTrace.ActualHeight * (1 - (CInt(y) - minScanVal) / (CInt(maxScanVal) - minScanVal))
+                Dim ypos As Integer = cnvsMaxTrace.ActualHeight * (1 - (CInt(y) - minScanVal) / Math.Max(1, CInt(maxScanVal) - minScanVal))
                 .Points.Add(New Point(x, ypos))
             Next
         End With
@@ -192,9 +192,10 @@ Public Class wndSYVORIA
     Private Sub createGradCnvs()
         cnvsGradient.Children.Clear()
         ' Canvas y of a value: 0 at maxScanVal, full height at minScanVal. The band above yMax is
-        ' solid bright, below yMin solid dark, with the gradient in between.
-        Dim yMax As Integer = cnvsGradient.Height * (1 - (CInt(maxScanValToShow) - minScanVal) / (CInt(maxScanVal) - minScanVal))
-        Dim yMin As Integer = cnvsGradient.Height * (1 - (CInt(minScanValToShow) - minScanVal) / (CInt(maxScanVal) - minScanVal))
+        ' solid bright, below yMin solid dark, with the gradient in between. A flat scan divides
+        ' by 1.
+        Dim yMax As Integer = cnvsGradient.Height * (1 - (CInt(maxScanValToShow) - minScanVal) / Math.Max(1, CInt(maxScanVal) - minScanVal))
+        Dim yMin As Integer = cnvsGradient.Height * (1 - (CInt(minScanValToShow) - minScanVal) / Math.Max(1, CInt(maxScanVal) - minScanVal))
         'Yellow/white part of the gradient
         Dim rYW As New Shapes.Rectangle
         With rYW
