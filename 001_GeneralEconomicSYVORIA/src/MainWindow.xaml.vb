@@ -224,9 +224,9 @@ Public Class MainWindow
             ' A press starts a new rectangle of zero size, so a click without a drag spans
             ' nothing and MouseUp refuses it.
             m2 = m1
-            scnRect.Width = 0
-            scnRect.Height = 0
             With rect
+                .Width = 0
+                .Height = 0
                 .Stroke = Brushes.Blue
                 .StrokeThickness = 1
             End With
