@@ -103,8 +103,9 @@ Public Class wndSYVORIA
         cnvsSYVORIA.Height = selHeight * scaleFactor
 
         Dim pf As PixelFormat = PixelFormats.Bgr32
-        Dim cv As Integer = img.Width
-        Dim cv1 As Integer = img.Height
+        ' A bitmap needs at least one pixel a side; a small selection at a low scale rounds to 0.
+        Dim cv As Integer = Math.Max(1, img.Width)
+        Dim cv1 As Integer = Math.Max(1, img.Height)
         Dim ch = cv * 4
         ' Bgr32 uses 4 bytes per pixel, so the stride is width * 4.
         Dim data(0 To ch * cv1) As Byte
