@@ -26,17 +26,15 @@ Module mdlDemoData
             If flScanning = False Then Exit For
             ' Dividing by numLines means the last line never reaches teta2, e.g. 100 lines reach
             ' 99% of the span.
-            Dim teta As Single =
-                teta1 + (teta2 - teta1) * i /
-                (numLines)
-            Dim y As Single = mirrorHeight * Tan(teta * Math.PI / 180)
+            Dim teta As Single = teta1 + (teta2 - teta1) * i / numLines
+            Dim x As Single = mirrorHeight * Tan(teta * Math.PI / 180)
             Dim line As Short() = New Short(CInt(numPoints - 1)) {}
 
             For j As Integer = 0 To CInt(numPoints - 1)
                 ' The last sample stops one step short of phi2.
                 Dim phi As Double = phi1 + (phi2 - phi1) * j / numPoints
-                Dim x As Double = mirrorHeight * Tan(phi * Math.PI / 180)
-                Dim tmp As Short = demoValue(y, x)
+                Dim y As Double = mirrorHeight * Tan(phi * Math.PI / 180)
+                Dim tmp As Short = demoValue(x, y)
                 line(j) = tmp
                 ' A strict comparison keeps the first line that reaches the peak.
                 If tmp > maxScanVal Then
@@ -203,9 +201,9 @@ Module mdlDemoData
 
         For j As Integer = 0 To CInt(numPoints - 1)
             Dim phi As Double = phi1 + (phi2 - phi1) * j / numPoints
-            Dim x As Double = mirrorHeight * Tan(phi * Math.PI / 180)
+            Dim y As Double = mirrorHeight * Tan(phi * Math.PI / 180)
             ' The first argument stays 0; createDemoDevice fills that slot from the teta angle.
-            line(j) = demoValue(0, x)
+            line(j) = demoValue(0, y)
         Next j
 
         Return line
