@@ -398,10 +398,10 @@ Public Class MainWindow
         End If
 
         flScanning = True
-        ' This is the number of scope captures that fit in the scan time, with 2048 samples per
-        ' capture at timebase/125 MHz each. For example, timebase 1800 gives 0.0294912 s per
-        ' capture, so 10000 ms gives 10000 / 0.0294912 / 1000 ≈ 339.
-        numScansMax = Math.Round(scanTimeMilliSec / (2048 * timebase / 125000000.0) / 1000)
+        ' This is the number of scope captures that fit in the scan time, with numPoints (2048)
+        ' samples per capture at timebase/125 MHz each. For example, timebase 1800 gives
+        ' 0.0294912 s per capture, so 10000 ms gives 10000 / 0.0294912 / 1000 ≈ 339.
+        numScansMax = Math.Round(scanTimeMilliSec / (numPoints * timebase / 125000000.0) / 1000)
 
         Dim success As Boolean
         Dim wait4result As Task(Of Boolean)

@@ -26,6 +26,6 @@ Module mdlPicoScope
 
     Public Function voltageFromShort(ByVal shortval As Short) As Single
         ' 32767 maps to full range, e.g. index 3 turns 16384 into about 1.0.
-        Return voltageMax(VoltageLevelIndex) * shortval / 32767
+        Return voltageMax(VoltageLevelIndex) * shortval / Short.MaxValue
     End Function
 End Module

@@ -115,7 +115,7 @@ Public Class wndSYVORIA
         ' Setup counter of screen points = max intensity
         Dim numPointsAboveThreshold As Integer = 0
         ' search for maximum intensity
-        Dim maxScanValue As Short = -32768
+        Dim maxScanValue As Short = Short.MinValue
 
         ' set pixel colors
         For y As Integer = 0 To cv1 - 1
