@@ -216,7 +216,6 @@ Public Class MainWindow
 
     Private Sub ScanCanvas_MouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles ScanCanvas.MouseDown
         If Mouse.LeftButton = MouseButtonState.Pressed Then
-            Dim rect = scnRect
             ' Start stays disabled during a drag and is re-enabled only by a mouse-up that passes
             ' the axis check.
             btnStartStopScan.IsEnabled = False
@@ -224,7 +223,7 @@ Public Class MainWindow
             ' A press starts a new rectangle of zero size, so a click without a drag spans
             ' nothing and MouseUp refuses it.
             m2 = m1
-            With rect
+            With scnRect
                 .Width = 0
                 .Height = 0
                 .Stroke = Brushes.Blue
@@ -340,10 +339,8 @@ Public Class MainWindow
     End Sub
 
     Private Sub setInitialScanRect()
-        Dim rect As Rectangle
-        rect = scnRect
-        rect.Stroke = Brushes.Blue
-        rect.StrokeThickness = 1
+        scnRect.Stroke = Brushes.Blue
+        scnRect.StrokeThickness = 1
         x = Math.Min(m2.X, m1.X)
         y = Math.Min(m2.Y, m1.Y)
         w = Math.Max(m2.X, m1.X) - x
