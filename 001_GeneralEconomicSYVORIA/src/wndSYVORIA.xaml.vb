@@ -104,11 +104,11 @@ Public Class wndSYVORIA
 
         Dim pf As PixelFormat = PixelFormats.Bgr32
         ' A bitmap needs at least one pixel a side; a small selection at a low scale rounds to 0.
-        Dim cv As Integer = Math.Max(1, img.Width)
-        Dim cv1 As Integer = Math.Max(1, img.Height)
-        Dim ch = cv * 4
+        Dim pixelWidth As Integer = Math.Max(1, img.Width)
+        Dim pixelHeight As Integer = Math.Max(1, img.Height)
+        Dim stride = pixelWidth * 4
         ' Bgr32 uses 4 bytes per pixel, so the stride is width * 4.
-        Dim data(0 To ch * cv1) As Byte
+        Dim data(0 To stride * pixelHeight) As Byte
 
         ' Gray scale threshold
         Dim threshold As Short = minScanVal + (maxScanVal - (minScanVal + 1)) * (200 - areaMarkerPos) / 200
@@ -118,15 +118,15 @@ Public Class wndSYVORIA
         Dim maxScanValue As Short = Short.MinValue
 
         ' set pixel colors
-        For y As Integer = 0 To cv1 - 1
-            For x As Integer = 0 To cv - 1
+        For y As Integer = 0 To pixelHeight - 1
+            For x As Integer = 0 To pixelWidth - 1
                 Dim scanValue As Short = dataValFrom(New Point(x, y))
                 If (scanValue > maxScanValue) Then
                     maxScanValue = scanValue
                     maxValuePoint = New Point(x, y)
                 End If
                 If (scanValue >= threshold) Then numPointsAboveThreshold += 1
-                Dim index As Integer = y * ch + x * 4
+                Dim index As Integer = y * stride + x * 4
 
                 ' The +1 keeps the divisor non-zero when both display limits are equal. Values
                 ' outside the limits give gray outside 0..1 and are clamped by setPixelColor.
@@ -150,10 +150,10 @@ Public Class wndSYVORIA
         Dim area As Single = selHeight * selWidth
         ' Fraction of screen pixels above threshold times the selection area, divided by 400 to
         ' get cm². The fraction does not depend on scaleFactor.
-        areaAboveThreshold = (area * numPointsAboveThreshold) / (cv * cv1) / 400
+        areaAboveThreshold = (area * numPointsAboveThreshold) / (pixelWidth * pixelHeight) / 400
         lblAreaAboveThreshold.Content = "Area above threshold: " + areaAboveThreshold.ToString("f2") + " cm" + Chr(178)
 
-        bmpSource = BitmapSource.Create(cv, cv1, 96, 96, pf, Nothing, data, ch)
+        bmpSource = BitmapSource.Create(pixelWidth, pixelHeight, 96, 96, pf, Nothing, data, stride)
         img.Source = bmpSource
         setWidthHeightAreaLabels()
     End Sub
