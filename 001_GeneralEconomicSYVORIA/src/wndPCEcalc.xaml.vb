@@ -23,12 +23,12 @@ Public Class wndPCEcalc
             Dim Voc = CSng(Val(txtVoc.Text.Replace(",", ".")))
             Dim FF = CSng(Val(txtFF.Text.Replace(",", ".")))
             Dim A = CSng(Val(txtArea.Text.Replace(",", ".")))
-            Dim Ataot = CSng(Val(txtTotalArea.Text.Replace(",", ".")))
+            Dim Atotal = CSng(Val(txtTotalArea.Text.Replace(",", ".")))
             Dim Pd = CSng(Val(txtLampPower.Text.Replace(",", ".")))
             ' Isc 20, Voc 0.6, FF 0.75, area 1 and lamp power 100 give 9.00.
             Dim PCE = (100 * Isc * Voc * FF) / (A * Pd)
             lblPCE.Content = PCE.ToString("f2")
-            Dim PCEtotalArea = (100 * Isc * Voc * FF) / (Ataot * Pd)
+            Dim PCEtotalArea = (100 * Isc * Voc * FF) / (Atotal * Pd)
             lblPCEtotalArea.Content = PCEtotalArea.ToString("f2")
         Catch ex As Exception
 
