@@ -26,7 +26,7 @@ Public Class wndSYVORIA
     Private selHeight As Single = scanHeight
     ' dimensions of the new image
     Private widthRw, heightRw As Single
-    ' scope factor
+    ' scale factor
     Private scaleFactor As Single = 1
     Private flReady As Boolean = False
     Private flRightButtonPressed As Boolean = False
