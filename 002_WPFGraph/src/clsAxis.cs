@@ -123,7 +123,7 @@ namespace WPF_Graph
             // the divisions below never divide by zero.
             if (mAutoTickDist | mTickDist == 0) //calculate tick distance if TickAutoDist is activated or tickDist = 0
             {
-                float unroundedTickDist = diff / checked(mPrefNumTicks - 1);
+                float unroundedTickDist = diff / (mPrefNumTicks - 1);
                 mTickDist = Math.Abs(FindBestMatchWithPreferredValues(unroundedTickDist));
             }
 
@@ -138,11 +138,9 @@ namespace WPF_Graph
                 lastTickPosition -= mTickDist;
             
             //calc single ticks
-            double start = firstTickPosition;
-            double end = lastTickPosition;
-            double step = mTickDist;
-            // Accumulates the step, so rounding can leave the last tick just past end and drop it.
-            for (double i = start; (step >= 0) ? i <= end : i >= end; i += step)
+            // Accumulates the step, so rounding can leave the last tick just past
+            // lastTickPosition and drop it.
+            for (double i = firstTickPosition; (mTickDist >= 0) ? i <= lastTickPosition : i >= lastTickPosition; i += mTickDist)
                 mTickVal.Add(i);
         }
 
@@ -161,8 +159,8 @@ namespace WPF_Graph
                 double[] prefVal = new double[] { 1, 2, 2.5, 5, 7.5, 10 };
                 // Floor of log10 gives the decade; e.g. 0.625 gives e = -1 and x becomes 6.25,
                 // whose nearest preferred value 5 yields 0.5.
-                int e = checked((int)Math.Round(Conversion.Int(Math.Log10(Math.Abs(x)))));
-                x *= Math.Pow(10, checked(0 - e));
+                int e = checked((int)Conversion.Int(Math.Log10(x)));
+                x *= Math.Pow(10, -e);
                 float minAbs = 10000;
                 double bestMatch = 1;
                 foreach (double item in prefVal)
